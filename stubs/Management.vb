@@ -19,10 +19,7 @@ Namespace Global.System.Management
         End Sub
 
         Public Function [Get]() As List(Of ManagementBaseObject)
-            Dim m = Text.RegularExpressions.Regex.Match(query.QueryString, "^SELECT\s+(.+?)\s+FROM\s+Win32_QuickFixEngineering$", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            If Not m.Success Then Throw New NotSupportedException("WQL: " & query.QueryString)
-            Dim names = m.Groups(1).Value.Split(","c).Select(Function(n) n.Trim())
-            If names.Any(Function(n) n <> "*" AndAlso Not n.Equals("HotFixID", StringComparison.OrdinalIgnoreCase)) Then Throw New NotSupportedException("WQL: " & query.QueryString)
+            If Not Text.RegularExpressions.Regex.IsMatch(query.QueryString, "^SELECT\s+.+\s+FROM\s+Win32_QuickFixEngineering$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then Throw New NotSupportedException("WQL: " & query.QueryString)
             Return Global.NaprawPDFInsertGT.UpdateList.Read().Where(Function(u) u(1) = "installed").Select(Function(u) New ManagementBaseObject(u(0))).ToList()
         End Function
     End Class

@@ -42,10 +42,7 @@ Public Class Update
         Me.Title = title
     End Sub
 
-    Public Property IsHidden As Boolean
-        Get
-            Return UpdateList.Read().Any(Function(u) u(0) = kb AndAlso u(1) = "hidden")
-        End Get
+    Public WriteOnly Property IsHidden As Boolean
         Set(value As Boolean)
             UpdateList.SetState(kb, If(value, "hidden", "available"))
         End Set
