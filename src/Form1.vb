@@ -211,7 +211,13 @@ Public Class Form1
         ' during the wait.
         Me.Refresh()
         Application.DoEvents()
-        SearchRes = WuRes.Search("IsInstalled=0 and Type='Software' and IsHidden=0")
+        Try
+            SearchRes = WuRes.Search("IsInstalled=0 and Type='Software' and IsHidden=0")
+        Catch ex As Exception
+            ' Bez sieci lub przy zatrzymanej usłudze Windows Update wyszukiwanie się nie udaje
+            MsgBox("Problem z wyszukiwaniem aktualizacji. Poprawka KB3102429 nie została ukryta.", MsgBoxStyle.Critical, "Informacja")
+            Exit Sub
+        End Try
         txt.AppendText("Zakończono wyszukiwanie" & vbCrLf)
         Me.Refresh()
         Application.DoEvents()
@@ -227,7 +233,6 @@ Public Class Form1
                 txt.AppendText("Koniec działania programu." & vbCrLf)
                 ' Powiadomienie o ukryciu i zakonczeniu pracy
                 MsgBox("Aktualizacja KB3102429 została ukryta" & vbCrLf & vbCrLf & "Koniec działania programu.")
-                OtworzStrona()
                 Exit Sub
             End If
         Next

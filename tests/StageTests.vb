@@ -90,6 +90,16 @@ Public Class StageTests
     End Sub
 
     <Fact>
+    Public Sub Stage3ReportsAFailedSearchAndStaysOpen()
+        ' No update list: the update search fails.
+        Start(Exe, "/3")
+        WaitUntil(Function() Windows("Informacja").Length > 0, "window Informacja")
+        Press("OK")
+        Press("&Zamknij")
+        WaitEnded()
+    End Sub
+
+    <Fact>
     Public Sub Stage1EndsWhenTheUninstallIsDeclined()
         WriteList(Installed)
         Directory.CreateDirectory(RunKey)
