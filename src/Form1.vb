@@ -159,10 +159,10 @@ Public Class Form1
 
         Try
             ' jeśli istnieje, usuwam klucz uruchamiania programu po restarcie komputera, aby się nie uruchamialo ponownie
-            If CheckRegKey(False, "Software\\Microsoft\\Windows\\CurrentVersion\\Run") Then
+            If CheckRegKey(False, "Software\Microsoft\Windows\CurrentVersion\Run") Then
                 ' CheckRegKey only confirmed that the key opens. If the value is absent,
                 ' DeleteValue throws, and the empty Catch treats that as nothing to delete.
-                regkey = Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Windows\\CurrentVersion\\Run", True)
+                regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
                 regkey.DeleteValue("GET IT KB Uninstall")
                 regkey.Close()
             End If
@@ -319,8 +319,8 @@ Public Class Form1
 
                             ' skopiowany, pora na ustawienie auto
 
-                            If CheckRegKey(False, "Software\\Microsoft\\Windows\\CurrentVersion\\Run") Then
-                                key = Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Windows\\CurrentVersion\\Run", True)
+                            If CheckRegKey(False, "Software\Microsoft\Windows\CurrentVersion\Run") Then
+                                key = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
                                 ' Run entries start without elevation at the next logon, which is
                                 ' why the /2 stage relaunches itself with runas.
                                 key.SetValue("GET IT KB Uninstall", System.IO.Path.Combine(TempFilePatch, "NaprawPDFInsertGT.EXE") & " /2")
