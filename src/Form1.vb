@@ -6,7 +6,6 @@ Public Class Form1
     Private Sub lb_link_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lb_link.LinkClicked
         ' Strona www
         Dim psi As New ProcessStartInfo
-        Dim proc As New Process
         Try
 
             With psi
@@ -15,7 +14,7 @@ Public Class Form1
                 .WindowStyle = ProcessWindowStyle.Normal
             End With
 
-            proc = Process.Start(psi)
+            Process.Start(psi)
 
         Catch ex As Exception
 
@@ -33,7 +32,6 @@ Public Class Form1
     Private Sub Form1_shown(sender As Object, e As EventArgs) Handles MyBase.Shown
 
         Dim psi As New ProcessStartInfo
-        Dim proc As New Process
         txt.Text = ""
         txt.AppendText("Northwind Soft 2015.12.09 http://www.northwind-soft.example" & vbCrLf)
         txt.AppendText(vbCrLf)
@@ -98,7 +96,7 @@ Public Class Form1
                         .Verb = "runas" ' administracyjnie
                     End With
                     Try
-                        proc = Process.Start(psi)
+                        Process.Start(psi)
 
                     Catch ex As Exception
 
@@ -140,7 +138,7 @@ Public Class Form1
                     .Verb = "runas" ' administracyjnie
                 End With
                 Try
-                    proc = Process.Start(psi)
+                    Process.Start(psi)
                 Catch ex As Exception
 
                     MsgBox("Problem z ponownym uruchomieniem programu..", MsgBoxStyle.Critical, "Informacja")
@@ -173,7 +171,6 @@ Public Class Form1
 
     Private Sub OtworzStrona()
         Dim psi As New ProcessStartInfo
-        Dim proc As New Process
         Try
 
             With psi
@@ -182,7 +179,7 @@ Public Class Form1
                 .WindowStyle = ProcessWindowStyle.Normal
             End With
 
-            proc = Process.Start(psi)
+            Process.Start(psi)
 
         Catch ex As Exception
 
@@ -341,7 +338,7 @@ Public Class Form1
                             .Arguments = "/c shutdown -r -t 00" 'trzeba go uruchomić z opcjami
                             .WindowStyle = ProcessWindowStyle.Normal
                         End With
-                        proc = Process.Start(psi)
+                        Process.Start(psi)
                         End
                     Else
                         MsgBox("Proszę zrestartować komputer ręcznie")
@@ -369,7 +366,6 @@ Public Class Form1
     ''' </summary>
     Public Function CheckRegKey(ByVal RegHKLM As Boolean, ByVal RegistryKey As String) As Boolean
         Dim regkey As RegistryKey
-        Dim value As String
         Dim ExistRegKey As Boolean = False
         Try
 
@@ -381,7 +377,7 @@ Public Class Form1
                 regkey = Registry.CurrentUser.OpenSubKey(RegistryKey, False)
             End If
             ' Jeśli nie ma takiego klucza to zwraca 
-            value = CStr(regkey.GetValue("Wartosc", "brak"))
+            regkey.GetValue("Wartosc", "brak")
             regkey.Close()
             ExistRegKey = True
         Catch ex As Exception
