@@ -268,7 +268,7 @@ Public Class Form1
         Me.Refresh()
         Application.DoEvents()
 
-        Dim TempFilePatch As String
+        Dim TempFilePath As String
         ' The WMI query can be slow, and it runs on the UI thread.
         For Each e In searcher.Get()
             If e("HotFixID").ToString().Contains("KB3102429") Then
@@ -308,11 +308,11 @@ Public Class Form1
                     If Not String.IsNullOrEmpty(CurFile) AndAlso Not String.IsNullOrEmpty(CurFilePlik) Then
                         ' The Run entry points at this copy in the temp folder, not at the
                         ' original path.
-                        TempFilePatch = System.IO.Path.GetTempPath()
+                        TempFilePath = System.IO.Path.GetTempPath()
                         Try
                             ' Najpierw trzeba plik skopiować gdzie indziej
 
-                            IO.File.Copy(CurFile, IO.Path.Combine(TempFilePatch, "NaprawPDFInsertGT.EXE"), True)
+                            IO.File.Copy(CurFile, IO.Path.Combine(TempFilePath, "NaprawPDFInsertGT.EXE"), True)
 
                             ' skopiowany, pora na ustawienie auto
 
@@ -320,7 +320,7 @@ Public Class Form1
                                 key = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
                                 ' Run entries start without elevation at the next logon, which is
                                 ' why the /2 stage relaunches itself with runas.
-                                key.SetValue("GET IT KB Uninstall", System.IO.Path.Combine(TempFilePatch, "NaprawPDFInsertGT.EXE") & " /2")
+                                key.SetValue("GET IT KB Uninstall", System.IO.Path.Combine(TempFilePath, "NaprawPDFInsertGT.EXE") & " /2")
                                 key.Close()
                                 ProgHide = False
                             End If
@@ -364,17 +364,17 @@ Public Class Form1
     ''' Returns True when the key can be opened for reading. A missing key gives Nothing, the call
     ''' on it throws, and the result stays False. The value read is not used.
     ''' </summary>
-    Public Function CheckRegKey(ByVal RegHKLM As Boolean, ByVal RegistryKey As String) As Boolean
+    Public Function CheckRegKey(ByVal RegHKLM As Boolean, ByVal KeyName As String) As Boolean
         Dim regkey As RegistryKey
         Dim ExistRegKey As Boolean = False
         Try
 
             If RegHKLM Then
                 ' Dostęp do kluczy maszyny
-                regkey = Registry.LocalMachine.OpenSubKey(RegistryKey, False)
+                regkey = Registry.LocalMachine.OpenSubKey(KeyName, False)
             Else
                 ' Do kluczy użytkownika
-                regkey = Registry.CurrentUser.OpenSubKey(RegistryKey, False)
+                regkey = Registry.CurrentUser.OpenSubKey(KeyName, False)
             End If
             ' Jeśli nie ma takiego klucza to zwraca 
             regkey.GetValue("Wartosc", "brak")
